@@ -33,7 +33,7 @@ Namespace Cylaza.Mediware.CAS.Core
         Public Function GetPrescriptions(ByVal visitKey As Long, ByVal patientNo As String, ByVal dialysisRequestNo As Integer) As DataTable
             Return GetTable("SELECT * FROM dialysis_request JOIN patient USING (pt_no) JOIN dialysis_prescription USING (dpd_reqno)" &
                             " LEFT JOIN doctor USING (doc_code) WHERE dpd_opnkey = @p0 AND pt_no = @p1 AND dpd_reqno = @p2",
-                            visitKey, If(patientNo, ""), dialysisRequestNo)
+                            visitKey, patientNo, dialysisRequestNo)
         End Function
 
         ''' <summary>Stores each visit of the list in one transaction, with the shared fields of visit. False when nothing could be stored.</summary>
