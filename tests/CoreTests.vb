@@ -42,4 +42,15 @@ Public Class CoreTests
         Assert.Equal("05/01/2027", fun.GetDateString(value, "dd/MM/yyyy"))
         Assert.ThrowsAny(Of FormatException)(Sub() fun.ConvertToDate("2027-01-05", value, "dd/MM/yyyy"))
     End Sub
+
+    <Fact>
+    Public Sub ErrorsAreAppendedToTheLogFile()
+        Dim logPath As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "errors.log")
+        Dim fun As New GenFunction
+        fun.AddToLogFile("first failure", New InvalidOperationException("no connection"), "P1001", "S")
+        fun.AddToLogFile("second failure", New InvalidOperationException("no connection"), "P1002", "")
+        Dim logged As String = IO.File.ReadAllText(logPath)
+        Assert.Matches("first failure P1001 S\s+System.InvalidOperationException: no connection", logged)
+        Assert.True(logged.IndexOf("first failure") < logged.IndexOf("second failure P1002"))
+    End Sub
 End Class
