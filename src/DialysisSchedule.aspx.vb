@@ -232,9 +232,8 @@ Public Class Dialysis_DialysisSchedule
                 End If
                 lblDosage.InnerText = CStr(IIf(IsDBNull(dr("PRN_DOSAGE")) = False, dr("PRN_DOSAGE"), "") & " IU")
                 lblDFRate.InnerText = CStr(IIf(IsDBNull(dr("PRN_DIALYSATE")) = False, dr("PRN_DIALYSATE"), "") & " ml/min")
-                ' This line has no null check on the start date. A null value throws into the
-                ' catch, and the labels set above stay filled.
-                txtSDate.Value = objDbFun.GetDateString(CDate(dr("DPD_STARTDATE")), "dd/MM/yyyy")
+                ' A null start date leaves the start date box empty for the user to fill.
+                If Not IsDBNull(dr("DPD_STARTDATE")) Then txtSDate.Value = objDbFun.GetDateString(CDate(dr("DPD_STARTDATE")), "dd/MM/yyyy")
                 ' The request date is stored as the raw database value converted to text, not in
                 ' dd/MM/yyyy form.
                 hidvisitdate.Value = CStr(IIf(IsDBNull(dr("DPD_REQDATE")) = False, dr("DPD_REQDATE"), ""))
