@@ -79,7 +79,7 @@
                                 <input type="hidden" id="hidSchSessionCode" runat="server" />
                             </ItemTemplate>
                         </asp:TemplateField>
-                        <asp:TemplateField HeaderText="Remarks"><ItemTemplate><input type="text" id="txtRemarks" runat="server" /></ItemTemplate></asp:TemplateField>
+                        <asp:TemplateField HeaderText="Remarks"><ItemTemplate><input type="text" id="txtRemarks" runat="server" value='<%# Eval("remarks") %>' /></ItemTemplate></asp:TemplateField>
                     </Columns>
                 </asp:GridView>
             </div>

@@ -295,6 +295,7 @@ Public Class Dialysis_DialysisSchedule
 
             Dim dtSchDate As New DataTable
             dtSchDate.Columns.Add(New DataColumn("scheduledate"))
+            dtSchDate.Columns.Add(New DataColumn("remarks"))
             Dim slNo As Integer = 1
             If cmbSchType.Value = "D" Then
                 ' An empty box means one row per day. A non-numeric value makes CInt throw into
@@ -386,8 +387,8 @@ Public Class Dialysis_DialysisSchedule
                 dtSchDate.Rows.Add(dr)
             End If
 
-            ' The table is kept in ViewState so paging can rebind it on later postbacks. Saving
-            ' reads the rendered grid, not this table.
+            ' The table is kept in ViewState so paging can rebind it on later postbacks and saving
+            ' can read every page.
             Me.ViewState("_dtSchedule") = dtSchDate
             BindGvSchedule()
         Catch ex As Exception
@@ -423,18 +424,19 @@ Public Class Dialysis_DialysisSchedule
             Dim _objDialVisitdtos As New DialysisVisit
 
             Dim iScheduleCount As Integer = 0
-            ' GridView.Rows holds only the rows of the page being shown, so the list built here
-            ' and the next-date lookup cover that page alone. The last row on a page gets no
-            ' NextSchDate.
-            For Each dr As GridViewRow In gvSchedule.Rows
+            ' Every generated date is saved and linked to the next one, on all grid pages.
+            ' GridView.Rows holds only the page being shown, so rows of the other pages take the
+            ' remarks kept when paging and the page's session.
+            Dim dtSchedule As DataTable = If(TryCast(Me.ViewState("_dtSchedule"), DataTable), New DataTable)
+            Dim firstShownIndex As Integer = gvSchedule.PageIndex * gvSchedule.PageSize
+            For rIndex As Integer = 0 To dtSchedule.Rows.Count - 1
                 _objDialVisitdtos = New DialysisVisit
                 Dim scheduleDate As String
                 Dim nextDate As String
-                scheduleDate = dr.Cells(1).Text
-                Dim rIndex As Integer = dr.RowIndex
+                scheduleDate = CStr(dtSchedule.Rows(rIndex)("scheduledate"))
                 Dim _nnrdrIndex As Integer = rIndex + 1
-                If _nnrdrIndex < gvSchedule.Rows.Count Then
-                    nextDate = gvSchedule.Rows(_nnrdrIndex).Cells(1).Text
+                If _nnrdrIndex < dtSchedule.Rows.Count Then
+                    nextDate = CStr(dtSchedule.Rows(_nnrdrIndex)("scheduledate"))
                 Else
                     nextDate = ""
                 End If
@@ -443,11 +445,17 @@ Public Class Dialysis_DialysisSchedule
                     objDbFun.ConvertToDate(nextDate, _objDialVisitdtos.NextSchDate, "dd/MM/yyyy")
                 End If
 
-                Dim remarks As HtmlInputText = DirectCast(dr.FindControl("txtRemarks"), HtmlInputText)
                 ' Single quotes are removed from remarks before saving.
-                _objDialVisitdtos.ScheduleReamrks = remarks.Value.Replace("'", "")
-                Dim schSession As HtmlInputHidden = DirectCast(dr.FindControl("hidSchSessionCode"), HtmlInputHidden)
-                _objDialVisitdtos.DSCode = schSession.Value
+                If rIndex >= firstShownIndex AndAlso rIndex - firstShownIndex < gvSchedule.Rows.Count Then
+                    Dim dr As GridViewRow = gvSchedule.Rows(rIndex - firstShownIndex)
+                    Dim remarks As HtmlInputText = DirectCast(dr.FindControl("txtRemarks"), HtmlInputText)
+                    _objDialVisitdtos.ScheduleReamrks = remarks.Value.Replace("'", "")
+                    Dim schSession As HtmlInputHidden = DirectCast(dr.FindControl("hidSchSessionCode"), HtmlInputHidden)
+                    _objDialVisitdtos.DSCode = schSession.Value
+                Else
+                    _objDialVisitdtos.ScheduleReamrks = dtSchedule.Rows(rIndex)("remarks").ToString.Replace("'", "")
+                    _objDialVisitdtos.DSCode = hidSession.Value
+                End If
                 ' The one SMS checkbox sets the same flag on every scheduled visit.
                 If chkSendSms.Checked = True Then
                     _objDialVisitdtos.IsSmsEnabled = "Y"c
@@ -456,7 +464,7 @@ Public Class Dialysis_DialysisSchedule
                 End If
                 _objDial.lstScheduleDate.Add(_objDialVisitdtos)
             Next
-            ' After the loop this variable holds the last grid row's visit, which is also the last
+            ' After the loop this variable holds the last schedule row's visit, which is also the last
             ' entry in the list, so the header fields below land on that entry too. With no rows
             ' it is the fresh object from above, which is not in the list.
             _objDialVisitdtos.DialVisitStatus = "N"
@@ -491,12 +499,18 @@ Public Class Dialysis_DialysisSchedule
 
 #Region "GridView Schedule Events"
     Protected Sub gvSchedule_PageIndexChanging(ByVal sender As Object, ByVal e As System.Web.UI.WebControls.GridViewPageEventArgs) Handles gvSchedule.PageIndexChanging
+        ' The remarks typed on the page being left are kept in the schedule table for paging back
+        ' and for saving.
+        Dim dtSchedule As DataTable = TryCast(Me.ViewState("_dtSchedule"), DataTable)
+        For Each dr As GridViewRow In gvSchedule.Rows
+            dtSchedule.Rows(gvSchedule.PageIndex * gvSchedule.PageSize + dr.RowIndex)("remarks") = DirectCast(dr.FindControl("txtRemarks"), HtmlInputText).Value
+        Next
         gvSchedule.PageIndex = e.NewPageIndex
         BindGvSchedule()
     End Sub
     ''' <summary>
     ''' Every data row gets the page-level session name and code, including rows rebuilt by paging.
-    ''' Remarks are not in the bound table, so paging renders empty remark boxes.
+    ''' Remarks come from the bound table, where paging keeps them.
     ''' </summary>
     Protected Sub gvSchedule_RowDataBound(ByVal sender As Object, ByVal e As GridViewRowEventArgs) Handles gvSchedule.RowDataBound
         If (e.Row.RowType = DataControlRowType.DataRow) Then

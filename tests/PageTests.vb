@@ -52,17 +52,19 @@ Public Class PageTests
     End Sub
 
     <Fact>
-    Public Sub SavingStoresOneVisitARowShown()
+    Public Sub SavingStoresOneVisitADateOfEveryPage()
         Dim page As New SchedulePage("H1")
-        page.Generate("D", "01/04/2027", "03/04/2027")
-        page.Post("btSave", "Save", "chkSendSms", "on", "gvSchedule$ctl02$txtRemarks", "patient's first")
+        page.Generate("D", "01/04/2027", "12/04/2027")
+        page.Post("__EVENTTARGET", "gvSchedule", "__EVENTARGUMENT", "Page$2", "gvSchedule$ctl02$txtRemarks", "patient's first")
+        page.Post("btSave", "Save", "chkSendSms", "on", "gvSchedule$ctl03$txtRemarks", "last")
         Assert.Contains("ShowSuccess();", page.Html)
 
-        Dim rows As DataTable = Visits("P1001", #4/1/2027#, #4/3/2027#)
-        Assert.Equal(3, rows.Rows.Count)
-        Assert.Equal("patients first", rows.Rows(0)("dvc_remarks"))
+        Dim rows As DataTable = Visits("P1001", #4/1/2027#, #4/12/2027#)
+        Assert.Equal(12, rows.Rows.Count)
+        Assert.Equal({"patients first", "last"}, {rows.Rows(0)("dvc_remarks"), rows.Rows(11)("dvc_remarks")})
         Assert.Equal(#4/2/2027#, rows.Rows(0)("dvd_nextschdate"))
-        Assert.Equal(DBNull.Value, rows.Rows(2)("dvd_nextschdate"))
+        Assert.Equal(#4/11/2027#, rows.Rows(9)("dvd_nextschdate"))
+        Assert.Equal(DBNull.Value, rows.Rows(11)("dvd_nextschdate"))
         For Each row As DataRow In rows.Rows
             Assert.Equal({"S1", "Y", "S", "N", "U1", "11"}, {row("ds_code"), row("dvc_sms"), row("dvc_schtype"), row("dvc_status"), row("dvc_usercode"), row("dp_slno").ToString()})
         Next
