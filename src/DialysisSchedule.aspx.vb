@@ -434,9 +434,9 @@ Public Class Dialysis_DialysisSchedule
                 Dim scheduleDate As String
                 Dim nextDate As String
                 scheduleDate = CStr(dtSchedule.Rows(rIndex)("scheduledate"))
-                Dim _nnrdrIndex As Integer = rIndex + 1
-                If _nnrdrIndex < dtSchedule.Rows.Count Then
-                    nextDate = CStr(dtSchedule.Rows(_nnrdrIndex)("scheduledate"))
+                Dim nextIndex As Integer = rIndex + 1
+                If nextIndex < dtSchedule.Rows.Count Then
+                    nextDate = CStr(dtSchedule.Rows(nextIndex)("scheduledate"))
                 Else
                     nextDate = ""
                 End If
