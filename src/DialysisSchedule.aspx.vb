@@ -16,8 +16,6 @@ Public Class Dialysis_DialysisSchedule
     Dim objDbFun As New GenFunction
 #Region "Properties"
 
-#Region "Properties"
-
     Protected WithEvents ScriptManager1 As ScriptManager
     Protected WithEvents divLoadMessage As UpdateProgress
 
@@ -87,7 +85,6 @@ Public Class Dialysis_DialysisSchedule
         End Get
     End Property
 
-#End Region
 #End Region
 
 #Region "PageLoad"
