@@ -144,7 +144,7 @@ Public Class Dialysis_DialysisSchedule
 
         ' A blank visit key is sent as 0. A missing query parameter makes Trim throw, and the
         ' caller's catch logs it.
-        If OPNo.Trim.Length <= 0 Then OPNo = CStr(0)
+        If OPNo.Trim.Length <= 0 Then OPNo = "0"
 
         ' 0 means no visit registered
         Dim dtPresc As DataTable = _objDialysisPresc.GetPrescriptions(CLng(OPNo), PatNo, CInt(dialReqNo))
@@ -398,7 +398,7 @@ Public Class Dialysis_DialysisSchedule
     ''' is bound.
     ''' </summary>
     Private Sub BindGvSchedule()
-        gvSchedule.DataSource = TryCast(Me.ViewState("_dtSchedule"), DataTable)
+        gvSchedule.DataSource = Me.ViewState("_dtSchedule")
         gvSchedule.DataBind()
 
         SetPager()
@@ -415,7 +415,7 @@ Public Class Dialysis_DialysisSchedule
             Dim pOPNo As String = Request.Item("OPNKey")
             Dim dialreqNo As String = Request.Item("DialReqNo")
             Dim pPatientno1 As String = Request.Item("PatientNo")
-            If pOPNo.Trim.Length <= 0 Then pOPNo = CStr(0)
+            If pOPNo.Trim.Length <= 0 Then pOPNo = "0"
             dtPresc = _objDialysisPresc.GetPrescriptions(CLng(pOPNo), pPatientno1, CInt(dialreqNo))
 
             Dim _objDialVisitdtos As New DialysisVisit
